@@ -1,0 +1,34 @@
+' Stand-in for the SafeNet (BlackShield ID) authentication server, a sign-in service that can't be had here.
+' Usage: Server.exe PORT TOKENFILE. It answers the status check with 1, and the authenticate request from the
+' token file's lines "username passcode [code]": a matching passcode answers the line's code (1 where none is
+' written), anything else 0; the challenge and state sent come back as they were.
+Imports System.IO
+Imports System.Net
+Imports System.Web
+
+Module Server
+    Sub Main(args As String())
+        Dim listener As New HttpListener
+        listener.Prefixes.Add("http://localhost:" & args(0) & "/")
+        listener.Start()
+        Do
+            Dim context As HttpListenerContext = listener.GetContext()
+            Dim answer As String = "1"
+            If context.Request.Url.AbsolutePath = "/authenticate" Then
+                Dim form = HttpUtility.ParseQueryString(New StreamReader(context.Request.InputStream).ReadToEnd())
+                answer = "0"
+                For Each line As String In File.ReadAllLines(args(1))
+                    Dim token As String() = line.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                    If token.Length > 1 AndAlso token(0) = form("user") AndAlso token(1) = form("passcode") Then
+                        answer = If(token.Length > 2, token(2), "1")
+                        Exit For
+                    End If
+                Next
+                answer &= vbLf & form("challenge") & vbLf & form("state")
+            End If
+            Using writer As New StreamWriter(context.Response.OutputStream)
+                writer.Write(answer)
+            End Using
+        Loop
+    End Sub
+End Module

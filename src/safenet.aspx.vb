@@ -7,7 +7,15 @@ Imports Passwordstate
 Partial Public Class passwords_auth_safenet
     Inherits System.Web.UI.Page
 
-    Public Shared Counter As Integer = 0
+    Public Property Counter As Integer
+        Get
+            Return If(Session("SafeNetCounter"), 0)
+        End Get
+        Set(value As Integer)
+            Session("SafeNetCounter") = value
+        End Set
+    End Property
+
     Private Property m_state As String
         Get
             Return If(Session("SafeNetState"), String.Empty).ToString()
@@ -164,6 +172,8 @@ Partial Public Class passwords_auth_safenet
                     Session("LoginFailureCount") = 0
 
                 Case 2 ' Challenge Response
+                    EnableTimerMessage("Status: " & m_challenge)
+                    Timer1.Enabled = False
 
                 Case 3 ' New PIN
                     Audit.AddAuditing("Password List Authentication", HttpContext.Current.Session("FirstName") & " " & HttpContext.Current.Session("Surname") & " (" & HttpContext.Current.Session("UserID") & ") failed to authenticate (SafeNet Authentication) to the Password List called '" & TitleLabel.Text & "'. Error = 'A new PIN needs to be allocated'.", Session("PasswordListID"), 0)
@@ -176,8 +186,9 @@ Partial Public Class passwords_auth_safenet
                     End If
 
                 Case 4 'Account is disabled
+                    Audit.AddAuditing("Password List Authentication", HttpContext.Current.Session("FirstName") & " " & HttpContext.Current.Session("Surname") & " (" & HttpContext.Current.Session("UserID") & ") failed to authenticate (SafeNet Authentication) to the Password List called '" & TitleLabel.Text & "'. Error = 'Account is disabled'.", Session("PasswordListID"), 0)
                     Session("PasswordListAuthenticated_" & Session("PasswordListID")) = False
-                    EnableTimerMessage("Status: Authentication Failed. A new PIN needs to be allocated.")
+                    EnableTimerMessage("Status: Authentication Failed. Account is disabled.")
 
                     System.Web.HttpContext.Current.Session("LoginFailureCount") += 1
                     If Session("LoginFailureCount") >= Session("BruteForceAttempts") Then
@@ -185,6 +196,7 @@ Partial Public Class passwords_auth_safenet
                     End If
 
                 Case 5 ' New Challenge
+                    Audit.AddAuditing("Password List Authentication", HttpContext.Current.Session("FirstName") & " " & HttpContext.Current.Session("Surname") & " (" & HttpContext.Current.Session("UserID") & ") failed to authenticate (SafeNet Authentication) to the Password List called '" & TitleLabel.Text & "'. Error = 'Please re-authenticate using your next passcode'.", Session("PasswordListID"), 0)
                     Session("PasswordListAuthenticated_" & Session("PasswordListID")) = False
                     EnableTimerMessage("Status: Please re-authenticate using your next passcode.")
 
@@ -204,7 +216,9 @@ Partial Public Class passwords_auth_safenet
                     End If
 
                 Case 7 ' Login Future
+                    EnableTimerMessage("Status: Authentication Failed. Login is not allowed yet.")
                 Case 8 ' System Error
+                    EnableTimerMessage("Status: Authentication Failed. SafeNet System Error.")
 
                 Case Else
                     Audit.AddAuditing("Password List Authentication", HttpContext.Current.Session("FirstName") & " " & HttpContext.Current.Session("Surname") & " (" & HttpContext.Current.Session("UserID") & ") failed to authenticate (SafeNet Authentication) to the Password List called '" & TitleLabel.Text & "'. Error = 'Unknown return code'.", Session("PasswordListID"), 0)

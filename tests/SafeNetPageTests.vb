@@ -19,7 +19,7 @@ Public Class SafeNetPageTests
     Private page As String
 
     Public Sub New()
-        File.WriteAllLines(tokenFile, {"jsmith 111111", "pinuser 222222 3"})
+        File.WriteAllLines(tokenFile, {"jsmith 111111", "pinuser 222222 3", "challengeuser 333333 2 Challenge:4711", "erroruser 444444 8"})
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -164,10 +164,15 @@ Public Class SafeNetPageTests
     End Sub
 
     <Fact>
-    Public Sub NewPinCodeIsReported()
+    Public Sub ServerCodesAreReported()
         Serve(8091)
-        Open(AddList("Pin", DBNull.Value))
+        Open(AddList("Codes", DBNull.Value))
         Post("LogonButton", "222222", "pinuser")
         Assert.Equal("Status: Authentication Failed. A new PIN needs to be allocated.", Label("StatusLabel"))
+        Post("LogonButton", "333333", "challengeuser")
+        Assert.Equal("Status: Challenge:4711", Label("StatusLabel"))
+        Post("LogonButton", "444444", "erroruser")
+        Assert.Equal("Status: Authentication Failed. SafeNet System Error.", Label("StatusLabel"))
+        Assert.Contains(vbLf & "hideLoadingImage();", page)
     End Sub
 End Class

@@ -70,10 +70,9 @@ Partial Public Class passwords_auth_safenet
     End Sub
 
     Sub QueryPasswordListOptions()
-        Dim dt As DataTable = New DataTable
-        Dim strArray(0) As String
-        strArray(0) = Session("PasswordListID")
-        dt = PasswordList.QueryPasswordListAccess(strArray)
+        Dim passwordListIDs(0) As String
+        passwordListIDs(0) = Session("PasswordListID")
+        Dim dt As DataTable = PasswordList.QueryPasswordListAccess(passwordListIDs)
         If dt.Rows.Count = 0 Then
         Else
             For Each dr As DataRow In dt.Rows

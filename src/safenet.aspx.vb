@@ -136,9 +136,7 @@ Partial Public Class passwords_auth_safenet
                 StatusLabel.Text = "Status: SafeNet Server Unavailable"
                 StatusLabel.ForeColor = Drawing.Color.Red
                 Timer1.Enabled = True
-                Dim sb As New System.Text.StringBuilder
-                sb.Append("hideLoadingImage();")
-                ScriptManager.RegisterStartupScript(Me, Me.GetType, "CloseWindow", sb.ToString, True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType, "CloseWindow", "hideLoadingImage();", True)
             Else
                 ContinueByCheckingServerStatus = True
                 BSIDAPI = New BSIDAPI("SOFTWARE\CRYPTOCard\BlackShield ID\BSIDAPI", "ServiceURL2")
@@ -274,8 +272,6 @@ Partial Public Class passwords_auth_safenet
         StatusLabel.Text = Message
         StatusLabel.ForeColor = Drawing.Color.Red
         Timer1.Enabled = True
-        Dim sb As New System.Text.StringBuilder
-        sb.Append("hideLoadingImage();")
-        ScriptManager.RegisterStartupScript(Me, Me.GetType, "CloseWindow", sb.ToString, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType, "CloseWindow", "hideLoadingImage();", True)
     End Sub
 End Class
